@@ -113,3 +113,71 @@ Public Module TestKit
         Return doc.SelectNodes("//AcSmProp[@propname='" & name & "']").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray
     End Function
 End Module
+
+''' <summary>
+''' Answers the modal dialogs that a command opens, from another thread: each dialog is handed
+''' once to answer, on the dialog's own thread, and its title is kept in Seen. A dialog still
+''' open five seconds later is closed.
+''' </summary>
+Public Class DialogAnswerer
+    Implements IDisposable
+    Public ReadOnly Seen As New List(Of String)
+    Private running As Boolean = True
+
+    Public Sub New(ByVal answer As Action(Of Form))
+        Dim polls As New Dictionary(Of Form, Integer)
+        Dim worker As New Threading.Thread(
+            Sub()
+                Do
+                    Threading.Thread.Sleep(200)
+                    If Not running Then Exit Do
+                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
+                        If Not (f.Modal AndAlso f.Visible) Then Continue For
+                        If polls.ContainsKey(f) Then
+                            polls(f) += 1
+                            If polls(f) = 25 Then
+                                Seen.Add("left open: " & f.Text)
+                                f.BeginInvoke(Sub() f.Close())
+                            End If
+                            Continue For
+                        End If
+                        polls(f) = 0
+                        Try
+                            f.Invoke(Sub()
+                                         Seen.Add(f.Text)
+                                         answer(f)
+                                     End Sub)
+                        Catch ex As Exception
+                            Seen.Add(ex.ToString)
+                        End Try
+                    Next
+                Loop
+            End Sub)
+        worker.IsBackground = True
+        worker.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        running = False
+    End Sub
+
+    ''' <summary>
+    ''' Types text into the dialog's first text or combo box, if it has one, then presses the
+    ''' visible button whose text is buttonText (an ampersand aside). False when there is none.
+    ''' </summary>
+    Public Shared Function Press(ByVal dialog As Form, ByVal buttonText As String, Optional ByVal text As String = Nothing) As Boolean
+        Dim all As New List(Of Control)
+        Dim walk As Action(Of Control) = Sub(c)
+                                             all.Add(c)
+                                             For Each child As Control In c.Controls
+                                                 walk(child)
+                                             Next
+                                         End Sub
+        walk(dialog)
+        If text IsNot Nothing Then all.First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso DirectCast(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown)).Text = text
+        Dim button As Button = all.OfType(Of Button).FirstOrDefault(Function(c) c.Visible AndAlso c.Text.Replace("&", "") = buttonText)
+        If button Is Nothing Then Return False
+        button.PerformClick()
+        Return True
+    End Function
+End Class
