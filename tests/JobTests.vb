@@ -1,18 +1,8 @@
-Imports AppStore
-
 ''' <summary>
 ''' The three commands, typed at the AutoCAD stand-in's command line as their user types them.
 ''' </summary>
 Public Class JobTests
-    Implements IDisposable
-
-    Public Sub New()
-        LicenseChecker.SetForTests(LicenseKind.Full)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        LicenseChecker.SetForTests(LicenseKind.None)
-    End Sub
+    Inherits PaidCommandTests
 
     <Fact>
     Public Sub RunSSC_NoDialogs_BuildsTheSheetSetFromTheTypedWorkbook()
@@ -38,7 +28,7 @@ Public Class JobTests
         Dim settings As Dictionary(Of String, String) = DefaultSettings()
         settings("sheet set folder") = "out"
         settings("template layout") = "Missing"
-        Dim book As String = MakeWorkbook(folder, settings, {New String() {"A-101", "Plan", "", "", "", "", "", "", "", "", "", "", "", ""}})
+        Dim book As String = MakeWorkbook(folder, settings, {Row("A-101", "Plan")})
         Dim drawing As String = Path.Combine(folder, "sheets", "A-101_Plan.dwg")
         ' First run: the workbook is chosen in the file dialog, the missing folders are created
         ' and the second layout of the template (A3, with a circle) is chosen.
@@ -76,9 +66,9 @@ Public Class JobTests
     <Fact>
     Public Sub RunSSC_NoDialogs_IfDSTExists_MergesIntoTheExistingSheetSet()
         Dim folder As String = NewFolder()
-        Dim book As String = MakeWorkbook(folder, DefaultSettings(), {New String() {"A-101", "Plan", "", "", "", "", "", "", "", "", "", "", "", ""}})
+        Dim book As String = MakeWorkbook(folder, DefaultSettings(), {Row("A-101", "Plan")})
         RunHost("-PELREDEXSheetSetCreator", book)
-        MakeWorkbook(folder, DefaultSettings(), {New String() {"A-102", "Section", "", "", "", "", "", "", "", "", "", "", "", ""}})
+        MakeWorkbook(folder, DefaultSettings(), {Row("A-102", "Section")})
         Dim output As String = RunHost("-PELREDEXSheetSetCreator2", "Merge", "Yes", book)
         Dim dst As String = Path.Combine(folder, "Tower.dst")
         Assert.Equal({"A-101", "A-102"}, Props(ReadDst(dst), "Number"))

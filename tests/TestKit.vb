@@ -59,6 +59,13 @@ Public Module TestKit
             {"project number", "T-1"}, {"project phase", "Design"}}
     End Function
 
+    ''' <summary>
+    ''' A sheets row under SheetHeaders.
+    ''' </summary>
+    Public Function Row(ByVal number As String, ByVal title As String, Optional ByVal subset As String = "", Optional ByVal subsetFolder As String = "", Optional ByVal xrefTags As String = "") As String()
+        Return {number, title, "", subset, subsetFolder, "", "", "", "", "", "", "", xrefTags, ""}
+    End Function
+
     Public ReadOnly SheetHeaders As String() = {"NUMBER", "TITLE", "FILE NAME", "SUBSET", "SUBSET FOLDER", "COMMENTS", "LAYOUT NAME", "DESCRIPTION", "REVISION NUMBER", "REVISION DATE", "ISSUE PURPOSE", "CATEGORY", "XREF TAGS", "Drawn by"}
 
     ''' <summary>
@@ -113,6 +120,21 @@ Public Module TestKit
         Return doc.SelectNodes("//AcSmProp[@propname='" & name & "']").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText).ToArray
     End Function
 End Module
+
+''' <summary>
+''' Tests of the commands: the licence stand-in answers paid while they run.
+''' </summary>
+Public MustInherit Class PaidCommandTests
+    Implements IDisposable
+
+    Protected Sub New()
+        AppStore.LicenseChecker.SetForTests(AppStore.LicenseKind.Full)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppStore.LicenseChecker.SetForTests(AppStore.LicenseKind.None)
+    End Sub
+End Class
 
 ''' <summary>
 ''' Answers the modal dialogs that a command opens, from another thread: each dialog is handed

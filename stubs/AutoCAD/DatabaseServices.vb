@@ -615,9 +615,23 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>Reads the whole drawing file into memory (the file is not held afterwards).</summary>
         Public Sub ReadDwgFile(fileName As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
+            fileName = OnDisk(fileName)
             DrawingFile.Read(Me, fileName)
-            _Filename = IO.Path.GetFullPath(fileName)
+            _Filename = fileName
         End Sub
+
+        ' AutoCAD runs on Windows, where file names are compared without regard to case: each
+        ' part of the path is matched so against this machine's file system.
+        Private Shared Function OnDisk(fileName As String) As String
+            Dim parts As String() = IO.Path.GetFullPath(fileName.Replace("\"c, IO.Path.DirectorySeparatorChar)).Split(IO.Path.DirectorySeparatorChar)
+            Dim found As String = parts(0) & IO.Path.DirectorySeparatorChar
+            For Each part As String In parts.Skip(1)
+                Dim entry As String = Nothing
+                If IO.Directory.Exists(found) Then entry = IO.Directory.GetFileSystemEntries(found).FirstOrDefault(Function(e) String.Equals(IO.Path.GetFileName(e), part, StringComparison.OrdinalIgnoreCase))
+                found = If(entry, IO.Path.Combine(found, part))
+            Next
+            Return found
+        End Function
 
         Friend Sub SetOriginalVersion(version As DwgVersion)
             _OriginalFileVersion = version
