@@ -260,9 +260,6 @@ Namespace ACSMCOMPONENTS24Lib
         Public Sub SetCategory(category As String)
             Me.Category = If(category, "")
         End Sub
-        Public Function GetLayout() As AcSmAcDbLayoutReference
-            Return Layout
-        End Function
 
         ''' <summary>A sheet's name is its title.</summary>
         Public Function GetName() As String Implements IAcSmComponent.GetName
@@ -293,12 +290,6 @@ Namespace ACSMCOMPONENTS24Lib
                 Values(index) = value
             End If
         End Sub
-
-        ''' <summary>Nothing when the bag has no property of that name.</summary>
-        Public Function GetProperty(name As String) As AcSmCustomPropertyValue
-            Dim index As Integer = Names.IndexOf(name)
-            Return If(index < 0, Nothing, Values(index))
-        End Function
     End Class
 
     Public Class AcSmCustomPropertyValue
@@ -311,15 +302,9 @@ Namespace ACSMCOMPONENTS24Lib
         Public Sub SetValue(value As Object)
             Me.Value = value
         End Sub
-        Public Function GetValue() As Object
-            Return Value
-        End Function
         Public Sub SetFlags(flags As PropertyFlags)
             Me.Flags = flags
         End Sub
-        Public Function GetFlags() As PropertyFlags
-            Return Flags
-        End Function
     End Class
 
     Public Class AcSmFileReference

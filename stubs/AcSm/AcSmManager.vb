@@ -90,10 +90,6 @@ Namespace ACSMCOMPONENTS24Lib
         Public Function GetSheetSet() As AcSmSheetSet
             Return SheetSet
         End Function
-
-        Public Function GetFileName() As String
-            Return FileName
-        End Function
     End Class
 
     ''' <summary>Reads and writes the .dst form of a database.</summary>

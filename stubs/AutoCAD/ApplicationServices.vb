@@ -67,11 +67,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return Activate(New Document(Me, "Drawing" & unnamedCount & ".dwg", False))
         End Function
 
-        ''' <summary>Opens a drawing file as a named document, made active.</summary>
-        Public Function Open(fileName As String) As Document
-            Return Activate(New Document(Me, IO.Path.GetFullPath(fileName), True))
-        End Function
-
         Private Function Activate(doc As Document) As Document
             docs.Add(doc)
             _MdiActiveDocument = doc
