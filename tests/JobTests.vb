@@ -20,6 +20,7 @@ Public Class JobTests
         Assert.True(File.Exists(Path.Combine(folder, "sheets", "Floors", "Upper", "A-102_Roof.dwg")))
         Assert.True(File.Exists(Path.Combine(folder, "sheets", "Details", "detail-one.dwg")))
         Assert.Contains("OPENSHEETSET", output)
+        Assert.Equal(0, Application.OpenForms.Count)
     End Sub
 
     <Fact>

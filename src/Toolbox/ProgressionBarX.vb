@@ -43,10 +43,11 @@ Public Class ProgressionBarX
     End Sub
 
     ''' <summary>
-    ''' The builder may close the form more than once; a closed form stays closed.
+    ''' Disposes the form: on Mono a plain Close is ignored while a dialog that ended by Hide
+    ''' leaves the form disabled. The builder may call this more than once.
     ''' </summary>
     Public Sub Close()
-        If Not DisplayForm.IsDisposed Then DisplayForm.Close()
+        DisplayForm.Dispose()
     End Sub
 End Class
 End Namespace
