@@ -1,4 +1,3 @@
-Imports System.IO
 Imports ACSMCOMPONENTS24Lib
 Imports Strings
 

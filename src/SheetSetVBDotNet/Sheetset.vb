@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports ACSMCOMPONENTS24Lib
 Imports Strings

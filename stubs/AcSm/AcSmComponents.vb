@@ -1,7 +1,6 @@
 ' Stand-in for AutoCAD's Sheet Set Manager API (ACSMCOMPONENTS24Lib), which can't be had here:
 ' the component classes (sheet set, subsets, sheets, custom properties, references), plain objects
 ' with only the members the plug-in calls. AcSmManager.vb reads and writes them as .dst files.
-Imports System.Runtime.InteropServices
 
 Namespace ACSMCOMPONENTS24Lib
 
@@ -101,9 +100,9 @@ Namespace ACSMCOMPONENTS24Lib
         End Function
     End Class
 
+    ''' <summary>The sheet set: the top subset, with the sheet set's own properties.</summary>
     Public Class AcSmSheetSet
-        Implements IAcSmSubset
-        Friend ReadOnly Content As New SubsetContent
+        Inherits AcSmSubset
         Friend ProjectName As String = ""
         Friend ProjectNumber As String = ""
         Friend ProjectPhase As String = ""
@@ -113,15 +112,10 @@ Namespace ACSMCOMPONENTS24Lib
         Friend CalloutBlocks As New AcSmCalloutBlocks
 
         Friend Sub New()
+            MyBase.New(Nothing)
             Content.SheetSet = Me
         End Sub
 
-        Public Sub SetName(name As String)
-            Content.Name = If(name, "")
-        End Sub
-        Public Sub SetDesc(desc As String)
-            Content.Desc = If(desc, "")
-        End Sub
         Public Sub SetProjectName(name As String)
             ProjectName = If(name, "")
         End Sub
@@ -142,37 +136,6 @@ Namespace ACSMCOMPONENTS24Lib
         End Function
         Public Function GetCalloutBlocks() As AcSmCalloutBlocks
             Return CalloutBlocks
-        End Function
-
-        Public Function GetName() As String Implements IAcSmComponent.GetName
-            Return Content.Name
-        End Function
-        Public Function GetCustomPropertyBag() As AcSmCustomPropertyBag Implements IAcSmComponent.GetCustomPropertyBag
-            Return Content.Bag
-        End Function
-        Public Function GetNewSheetLocation() As AcSmFileReference Implements IAcSmSubset.GetNewSheetLocation
-            Return Content.NewSheetLocation
-        End Function
-        Public Sub SetNewSheetLocation(ref As AcSmFileReference) Implements IAcSmSubset.SetNewSheetLocation
-            Content.NewSheetLocation = ref
-        End Sub
-        Public Function GetDefDwtLayout() As AcSmAcDbLayoutReference Implements IAcSmSubset.GetDefDwtLayout
-            Return Content.DefDwtLayout
-        End Function
-        Public Sub SetDefDwtLayout(ref As AcSmAcDbLayoutReference) Implements IAcSmSubset.SetDefDwtLayout
-            Content.DefDwtLayout = ref
-        End Sub
-        Public Function CreateSubset(name As String, desc As String) As AcSmSubset Implements IAcSmSubset.CreateSubset
-            Return Content.CreateSubset(name, desc)
-        End Function
-        Public Function ImportSheet(layoutRef As AcSmAcDbLayoutReference) As AcSmSheet Implements IAcSmSubset.ImportSheet
-            Return Content.ImportSheet(layoutRef)
-        End Function
-        Public Sub InsertComponent(newComponent As IAcSmComponent, beforeComponent As IAcSmComponent) Implements IAcSmSubset.InsertComponent
-            Content.InsertComponent(newComponent, beforeComponent)
-        End Sub
-        Public Function GetSheetEnumerator() As IAcSmEnumComponent Implements IAcSmSubset.GetSheetEnumerator
-            Return New ComponentEnumerator(Content.Children)
         End Function
     End Class
 

@@ -1,9 +1,6 @@
 ' Stand-in for AutoCAD's Sheet Set Manager API (ACSMCOMPONENTS24Lib), which can't be had here:
 ' the manager and the database, and the reading and writing of .dst files. A .dst of the stand-in
 ' is the UTF-8 XML of shared/design/dst-format.md with every byte stored as b Xor &H5A.
-Imports System.IO
-Imports System.Text
-Imports System.Xml
 
 Namespace ACSMCOMPONENTS24Lib
 

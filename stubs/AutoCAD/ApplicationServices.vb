@@ -1,7 +1,6 @@
 ' Stand-in for AutoCAD's Autodesk.AutoCAD.ApplicationServices namespaces (AutoCAD can't be had
 ' here): the application (dialogs, system variables, documents) and the document collection.
 ' Host state (documents, system variables) is made on first use and kept for the process.
-Imports System.Windows.Forms
 
 Namespace Autodesk.AutoCAD.ApplicationServices.Core
     Public NotInheritable Class Application

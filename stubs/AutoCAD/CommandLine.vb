@@ -1,7 +1,6 @@
 ' Stand-in for AutoCAD's command line (AutoCAD can't be had here): the program's start. It loads
 ' the plug-in, calls its IExtensionApplication.Initialize, then reads typed commands from standard
 ' input and runs the CommandMethod of that name. AutoLISP is not evaluated.
-Imports System.Reflection
 Imports Autodesk.AutoCAD.Runtime
 
 Namespace Autodesk.AutoCAD.ApplicationServices

@@ -12,8 +12,6 @@
 ' Reading fills in layer 0, *Model_Space and the Model layout when absent, the layers entities use,
 ' the blocks inserts and layouts name. Top-level dictionary/xrecord elements are the named objects
 ' dictionary's entries.
-Imports System.Globalization
-Imports System.Xml.Linq
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Runtime
 Imports AcException = Autodesk.AutoCAD.Runtime.Exception
