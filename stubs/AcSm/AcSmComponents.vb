@@ -270,9 +270,14 @@ Namespace ACSMCOMPONENTS24Lib
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A file; the references to an object in a drawing add the object's name. The element name
+    ''' in the file is the class name.
+    ''' </summary>
     Public Class AcSmFileReference
         Friend Id As String = NewId()
         Friend FileName As String = ""
+        Friend Name As String = ""
 
         Public Sub InitNew(owner As Object)
         End Sub
@@ -286,44 +291,22 @@ Namespace ACSMCOMPONENTS24Lib
 
     <ComVisible(True), Guid("6F1C2A4E-3B7D-4E0A-9C58-2D41B7E93A10")>
     Public Class AcSmAcDbLayoutReference
-        Friend Id As String = NewId()
-        Friend Name As String = ""
-        Friend FileName As String = ""
-
-        Public Sub InitNew(owner As Object)
-        End Sub
+        Inherits AcSmFileReference
         Public Sub SetName(name As String)
             Me.Name = If(name, "")
         End Sub
         Public Function GetName() As String
             Return Name
-        End Function
-        Public Sub SetFileName(name As String)
-            FileName = If(name, "")
-        End Sub
-        Public Function GetFileName() As String
-            Return FileName
         End Function
     End Class
 
     Public Class AcSmAcDbBlockRecordReference
-        Friend Id As String = NewId()
-        Friend Name As String = ""
-        Friend FileName As String = ""
-
-        Public Sub InitNew(owner As Object)
-        End Sub
+        Inherits AcSmFileReference
         Public Sub SetName(name As String)
             Me.Name = If(name, "")
         End Sub
         Public Function GetName() As String
             Return Name
-        End Function
-        Public Sub SetFileName(name As String)
-            FileName = If(name, "")
-        End Sub
-        Public Function GetFileName() As String
-            Return FileName
         End Function
     End Class
 

@@ -152,18 +152,18 @@ Namespace ACSMCOMPONENTS24Lib
             WriteProp(w, "ProjectNumber", sheetSet.ProjectNumber)
             WriteProp(w, "ProjectPhase", sheetSet.ProjectPhase)
             WriteBag(w, c.Bag)
-            WriteFileRef(w, c.NewSheetLocation, "NewSheetLocation")
-            WriteLayoutRef(w, c.DefDwtLayout, "DefDwtLayout")
-            WriteLayoutRef(w, sheetSet.AltPageSetups, "AltPageSetups")
-            WriteBlockRef(w, sheetSet.DefLabelBlk, "DefLabelBlk")
+            WriteRef(w, c.NewSheetLocation, "NewSheetLocation")
+            WriteRef(w, c.DefDwtLayout, "DefDwtLayout")
+            WriteRef(w, sheetSet.AltPageSetups, "AltPageSetups")
+            WriteRef(w, sheetSet.DefLabelBlk, "DefLabelBlk")
             StartComponent(w, "AcSmResources", sheetSet.Resources.Id)
             For Each ref In sheetSet.Resources.Items
-                WriteFileRef(w, ref, Nothing)
+                WriteRef(w, ref, Nothing)
             Next
             w.WriteEndElement()
             StartComponent(w, "AcSmCalloutBlocks", sheetSet.CalloutBlocks.Id)
             For Each ref In sheetSet.CalloutBlocks.Items
-                WriteBlockRef(w, ref, Nothing)
+                WriteRef(w, ref, Nothing)
             Next
             w.WriteEndElement()
             WriteChildren(w, c)
@@ -185,8 +185,8 @@ Namespace ACSMCOMPONENTS24Lib
             StartComponent(w, "AcSmSubset", c.Id)
             WriteProp(w, "Name", c.Name)
             WriteProp(w, "Desc", c.Desc)
-            WriteFileRef(w, c.NewSheetLocation, "NewSheetLocation")
-            WriteLayoutRef(w, c.DefDwtLayout, "DefDwtLayout")
+            WriteRef(w, c.NewSheetLocation, "NewSheetLocation")
+            WriteRef(w, c.DefDwtLayout, "DefDwtLayout")
             WriteBag(w, c.Bag)
             WriteChildren(w, c)
             w.WriteEndElement()
@@ -202,7 +202,7 @@ Namespace ACSMCOMPONENTS24Lib
             WriteProp(w, "IssuePurpose", sheet.IssuePurpose)
             WriteProp(w, "Category", sheet.Category)
             WriteBag(w, sheet.Bag)
-            WriteLayoutRef(w, sheet.Layout, "Layout")
+            WriteRef(w, sheet.Layout, "Layout")
             w.WriteEndElement()
         End Sub
 
@@ -219,26 +219,11 @@ Namespace ACSMCOMPONENTS24Lib
         End Sub
 
         ' A reference held by its owner under a role (propname) is left out when unset.
-        Private Sub WriteFileRef(w As XmlWriter, ref As AcSmFileReference, propname As String)
+        Private Sub WriteRef(w As XmlWriter, ref As AcSmFileReference, propname As String)
             If ref Is Nothing Then Return
-            StartComponent(w, "AcSmFileReference", ref.Id, propname)
+            StartComponent(w, ref.GetType.Name, ref.Id, propname)
             WriteProp(w, "FileName", ref.FileName)
-            w.WriteEndElement()
-        End Sub
-
-        Private Sub WriteLayoutRef(w As XmlWriter, ref As AcSmAcDbLayoutReference, propname As String)
-            If ref Is Nothing Then Return
-            StartComponent(w, "AcSmAcDbLayoutReference", ref.Id, propname)
-            WriteProp(w, "FileName", ref.FileName)
-            WriteProp(w, "Name", ref.Name)
-            w.WriteEndElement()
-        End Sub
-
-        Private Sub WriteBlockRef(w As XmlWriter, ref As AcSmAcDbBlockRecordReference, propname As String)
-            If ref Is Nothing Then Return
-            StartComponent(w, "AcSmAcDbBlockRecordReference", ref.Id, propname)
-            WriteProp(w, "FileName", ref.FileName)
-            WriteProp(w, "Name", ref.Name)
+            If ref.GetType IsNot GetType(AcSmFileReference) Then WriteProp(w, "Name", ref.Name)
             w.WriteEndElement()
         End Sub
 
@@ -266,20 +251,20 @@ Namespace ACSMCOMPONENTS24Lib
             sheetSet.ProjectName = Prop(e, "ProjectName")
             sheetSet.ProjectNumber = Prop(e, "ProjectNumber")
             sheetSet.ProjectPhase = Prop(e, "ProjectPhase")
-            sheetSet.AltPageSetups = ReadLayoutRef(Child(e, "AcSmAcDbLayoutReference", "AltPageSetups"))
-            sheetSet.DefLabelBlk = ReadBlockRef(Child(e, "AcSmAcDbBlockRecordReference", "DefLabelBlk"))
+            sheetSet.AltPageSetups = ReadRef(Of AcSmAcDbLayoutReference)(Child(e, "AcSmAcDbLayoutReference", "AltPageSetups"))
+            sheetSet.DefLabelBlk = ReadRef(Of AcSmAcDbBlockRecordReference)(Child(e, "AcSmAcDbBlockRecordReference", "DefLabelBlk"))
             Dim resources As XmlElement = Child(e, "AcSmResources")
             If resources IsNot Nothing Then
                 sheetSet.Resources.Id = IdOf(resources)
                 For Each x In Elements(resources).Where(Function(r) r.Name = "AcSmFileReference")
-                    sheetSet.Resources.Items.Add(ReadFileRef(x))
+                    sheetSet.Resources.Items.Add(ReadRef(Of AcSmFileReference)(x))
                 Next
             End If
             Dim callouts As XmlElement = Child(e, "AcSmCalloutBlocks")
             If callouts IsNot Nothing Then
                 sheetSet.CalloutBlocks.Id = IdOf(callouts)
                 For Each x In Elements(callouts).Where(Function(r) r.Name = "AcSmAcDbBlockRecordReference")
-                    sheetSet.CalloutBlocks.Items.Add(ReadBlockRef(x))
+                    sheetSet.CalloutBlocks.Items.Add(ReadRef(Of AcSmAcDbBlockRecordReference)(x))
                 Next
             End If
         End Sub
@@ -289,8 +274,8 @@ Namespace ACSMCOMPONENTS24Lib
             c.Name = Prop(e, "Name")
             c.Desc = Prop(e, "Desc")
             ReadBag(Child(e, "AcSmCustomPropertyBag"), c.Bag)
-            c.NewSheetLocation = ReadFileRef(Child(e, "AcSmFileReference", "NewSheetLocation"))
-            c.DefDwtLayout = ReadLayoutRef(Child(e, "AcSmAcDbLayoutReference", "DefDwtLayout"))
+            c.NewSheetLocation = ReadRef(Of AcSmFileReference)(Child(e, "AcSmFileReference", "NewSheetLocation"))
+            c.DefDwtLayout = ReadRef(Of AcSmAcDbLayoutReference)(Child(e, "AcSmAcDbLayoutReference", "DefDwtLayout"))
             For Each x In Elements(e)
                 If x.Name = "AcSmSubset" Then
                     Dim subset As New AcSmSubset(c.SheetSet)
@@ -307,7 +292,7 @@ Namespace ACSMCOMPONENTS24Lib
                 .Id = IdOf(e), .Number = Prop(e, "Number"), .Title = Prop(e, "Title"), .Desc = Prop(e, "Desc"),
                 .RevisionNumber = Prop(e, "RevisionNumber"), .RevisionDate = Prop(e, "RevisionDate"),
                 .IssuePurpose = Prop(e, "IssuePurpose"), .Category = Prop(e, "Category"),
-                .Layout = ReadLayoutRef(Child(e, "AcSmAcDbLayoutReference", "Layout"))}
+                .Layout = ReadRef(Of AcSmAcDbLayoutReference)(Child(e, "AcSmAcDbLayoutReference", "Layout"))}
             ReadBag(Child(e, "AcSmCustomPropertyBag"), sheet.Bag)
             Return sheet
         End Function
@@ -322,19 +307,9 @@ Namespace ACSMCOMPONENTS24Lib
             Next
         End Sub
 
-        Private Function ReadFileRef(e As XmlElement) As AcSmFileReference
+        Private Function ReadRef(Of T As {AcSmFileReference, New})(e As XmlElement) As T
             If e Is Nothing Then Return Nothing
-            Return New AcSmFileReference With {.Id = IdOf(e), .FileName = Prop(e, "FileName")}
-        End Function
-
-        Private Function ReadLayoutRef(e As XmlElement) As AcSmAcDbLayoutReference
-            If e Is Nothing Then Return Nothing
-            Return New AcSmAcDbLayoutReference With {.Id = IdOf(e), .FileName = Prop(e, "FileName"), .Name = Prop(e, "Name")}
-        End Function
-
-        Private Function ReadBlockRef(e As XmlElement) As AcSmAcDbBlockRecordReference
-            If e Is Nothing Then Return Nothing
-            Return New AcSmAcDbBlockRecordReference With {.Id = IdOf(e), .FileName = Prop(e, "FileName"), .Name = Prop(e, "Name")}
+            Return New T With {.Id = IdOf(e), .FileName = Prop(e, "FileName"), .Name = Prop(e, "Name")}
         End Function
     End Module
 
