@@ -21,6 +21,13 @@ Public Class JobTests
         Assert.True(File.Exists(Path.Combine(folder, "sheets", "Details", "detail-one.dwg")))
         Assert.Contains("OPENSHEETSET", output)
         Assert.Equal(0, Application.OpenForms.Count)
+        ' A sheets worksheet of three columns, one of them a sheet property.
+        folder = NewFolder()
+        book = MakeWorkbook(folder, DefaultSettings(), {}, New Dictionary(Of String, String()()) From {
+            {"sheets", {New String() {"NUMBER", "TITLE", "Drawn by"}, New String() {"A-101", "Plan", "Ann"}}}})
+        output = RunHost("-PELREDEXSheetSetCreator", book)
+        Assert.Contains("Ann", Props(ReadDst(Path.Combine(folder, "Tower.dst")), "Value"))
+        Assert.Equal(0, Application.OpenForms.Count)
     End Sub
 
     <Fact>

@@ -25,6 +25,10 @@ Public Class MergerTests
         Return "<AcSmFileReference ID=""" & id & """>" & P("FileName", file) & "</AcSmFileReference>"
     End Function
 
+    Private Shared Function Ref(ByVal id As String, ByVal target As String) As String
+        Return "<AcSmObjectReference ID=""" & id & """>" & P("referencedobject", target) & "</AcSmObjectReference>"
+    End Function
+
     Private Shared Function SheetSet(ByVal body As String) As String
         Return "<AcSmDatabase ID=""g0""><AcSmSheetSet ID=""g1"">" & P("Name", "Tower") & body & "</AcSmSheetSet></AcSmDatabase>"
     End Function
@@ -57,6 +61,21 @@ Public Class MergerTests
         ' With no AcSmResources in the target, AcSmCalloutBlocks goes after its first AcSmFileReference.
         doc = Merge(NewFolder(), FileRef("g2", "C:\new") & Sheet("g3", "1", "Plan"), "<AcSmCalloutBlocks ID=""h8""/>")
         Assert.Equal("AcSmCalloutBlocks", doc.SelectSingleNode("//AcSmFileReference").NextSibling.Name)
+        ' A file reference with fewer properties than the target's is not paired, and the merge goes on.
+        doc = Merge(NewFolder(), "<AcSmResources ID=""g2""><AcSmFileReference ID=""g3"">" & P("FileName", "C:\a") & P("Desc", "x") & "</AcSmFileReference></AcSmResources>",
+                    "<AcSmResources ID=""h2"">" & FileRef("h3", "C:\a") & "</AcSmResources>" & Sheet("h4", "2", "Roof"))
+        Assert.Equal({"C:\a", "C:\a"}, Props(doc, "FileName"))
+        Assert.Equal({"Roof"}, Props(doc, "Title"))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertDstFiles_PointsEveryReferenceAtTheIdThatStays()
+        ' The selection set is inserted before its second sheet pairs with the target's g7.
+        Dim doc As Xml.XmlDocument = Merge(NewFolder(),
+            "<AcSmSubset ID=""g6"">" & P("Name", "Floors") & Sheet("g7", "1", "Plan") & "</AcSmSubset>",
+            "<AcSmSheetSelSets ID=""h10""><AcSmSheetSelSet ID=""h11"">" & P("Name", "Issue") & Ref("h12", "h9") & Ref("h13", "h7") & "</AcSmSheetSelSet></AcSmSheetSelSets>" &
+            "<AcSmSubset ID=""h6"">" & P("Name", "Floors") & Sheet("h9", "2", "Roof") & Sheet("h7", "1", "Plan") & "</AcSmSubset>")
+        Assert.Equal({"h9", "g7"}, Props(doc, "referencedobject"))
     End Sub
 
     <Fact>

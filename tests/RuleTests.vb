@@ -49,6 +49,11 @@ Public Class RuleTests
         Assert.Contains("The worksheet ""sheet properties"" is missing.", output)
         Assert.Contains("- The sheet set file name holds characters that are not allowed.", output)
         Assert.Contains("- The template drawing is missing.", output)
+        ' A missing property worksheet alone stops the build before the sheet set file is written.
+        output = RunHost("-PELREDEXSheetSetCreator", MakeWorkbook(folder, DefaultSettings(), {Row("A-101", "Plan")}, leaveOut:="sheet set properties"))
+        Assert.Contains("The worksheet ""sheet set properties"" is missing.", output)
+        Assert.False(File.Exists(Path.Combine(folder, "Tower.dst")))
+        Assert.Equal(0, Application.OpenForms.Count)
         book = MakeWorkbook(folder, DefaultSettings(), {Row("A-101", "Plan?"), Row("A-102", "Section", "Floors\Up,per")})
         output = RunHost("-PELREDEXSheetSetCreator", book)
         Assert.Contains("These names hold characters that are not allowed", output)

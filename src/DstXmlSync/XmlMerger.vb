@@ -192,8 +192,8 @@ Friend Class XmlMerger
         Dim otherRoot As XmlNode = otherDoc.DocumentElement.SelectSingleNode(Strings.StringTable.GetString73())
 
         identifierNodes = New List(Of XmlNode)
-        ' Only these nodes are searched by RenameReferences, so reference renames change the other
-        ' document.
+        ' Only these nodes, and their copies that InsertNode adds, are searched by RenameReferences,
+        ' so reference renames change the other document and what was inserted from it.
         CollectIdentifierNodes(otherRoot)
         existingIds = New List(Of String)
         RecordIds(targetRoot)
@@ -230,7 +230,6 @@ Friend Class XmlMerger
                         Exit For
                     End If
                 Next
-                Exit For
             Next
         Catch ex As Exception
             Throw ex
@@ -330,7 +329,7 @@ Friend Class XmlMerger
         Try
             Dim oldId As String = ReadOrSetIdAttribute(node, Strings.StringTable.GetString74(), Nothing)
 
-            If existingIds.Contains(oldId) Then
+            If oldId <> Strings.StringTable.GetString14() AndAlso existingIds.Contains(oldId) Then
                 ' A new ID is the GetString78 prefix plus a new GUID. It is added to existingIds
                 ' so later clashes are checked against it too.
                 Dim newId As String = Strings.StringTable.GetString78() & Guid.NewGuid.ToString
@@ -354,9 +353,11 @@ Friend Class XmlMerger
 
         Try
             ' Renames must run on the other document's node before ImportNode. The imported node
-            ' is a deep copy and would not see later changes.
+            ' is a deep copy and would not see later changes, so its references are collected for
+            ' the renames of later matches.
             RenameDuplicateIds(newNode)
             newNode = parentNode.OwnerDocument.ImportNode(newNode, True)
+            CollectIdentifierNodes(newNode)
 
             ' Nodes named GetString60 go after the first GetString61 child, else after the first
             ' GetString70 child, else after the first child. If there are no children, the node is
@@ -396,7 +397,7 @@ Friend Class XmlMerger
             ' Exact, case-sensitive comparison of the GetString54 attribute.
             Case Strings.StringTable.GetString66() : Return second.Attributes(Strings.StringTable.GetString54()).Value = first.Attributes(Strings.StringTable.GetString54()).Value
             ' Compares properties by position and stops at the first text that differs. Extra
-            ' properties in the second node are ignored.
+            ' properties in the second node are ignored; missing ones mean no match.
             Case Strings.StringTable.GetString72(), Strings.StringTable.GetString70()
 
                 Dim index As Integer = -1
@@ -405,7 +406,7 @@ Friend Class XmlMerger
                 For Each firstProperty As XmlNode In firstProperties
                     index += 1
                     Dim secondProperty As XmlNode = secondProperties(index)
-                    If firstProperty.InnerText <> secondProperty.InnerText Then Return False
+                    If secondProperty Is Nothing OrElse firstProperty.InnerText <> secondProperty.InnerText Then Return False
 
                 Next
                 Return True

@@ -43,10 +43,9 @@ Public Class SSCreator
                 DictNOD.SetAt(XrecordName, Newprop)
                 trans.AddNewlyCreatedDBObject(Newprop, True)
             Catch
+                Return False
             End Try
 
-            ' A failure while storing the Xrecord is swallowed above, so True only reflects the
-            ' dictionary step.
             Return True
         Catch
             Return False
@@ -122,28 +121,28 @@ Public Class SSCreator
     Public Shared Function ListLayoutsInDWG(ByVal dwgpath As String) As List(Of String)
         Dim out As New List(Of String)
 
-        Dim cleardwg As New Database(False, True)
-        Try
-            cleardwg.ReadDwgFile(dwgpath, FileOpenMode.OpenForReadAndAllShare, False, StringTable.GetString14())
-        Catch ae As System.Exception
-            Throw New System.Exception(StringTable.GetString130() & dwgpath & StringTable.GetString18() & ae.Message)
-        End Try
-        ' All input is read into memory here, so the file is not held while the layouts are
-        ' listed.
-        cleardwg.CloseInput(True)
+        Using cleardwg As New Database(False, True)
+            Try
+                cleardwg.ReadDwgFile(dwgpath, FileOpenMode.OpenForReadAndAllShare, False, StringTable.GetString14())
+            Catch ae As System.Exception
+                Throw New System.Exception(StringTable.GetString130() & dwgpath & StringTable.GetString18() & ae.Message)
+            End Try
+            ' All input is read into memory here, so the file is not held while the layouts are
+            ' listed.
+            cleardwg.CloseInput(True)
 
-        Using trans As Transaction = cleardwg.TransactionManager.StartTransaction
-            Dim lays As ObjectId = cleardwg.LayoutDictionaryId
-            Dim layoutDict As DBDictionary = trans.GetObject(lays, OpenMode.ForRead)
-            For Each entry As DBDictionaryEntry In layoutDict
-                Dim layId As ObjectId = entry.Value
-                Dim lay As Layout = trans.GetObject(layId, OpenMode.ForRead)
-                If Not lay.LayoutName.Equals(StringTable.GetString131()) Then
-                    out.Add(lay.LayoutName.ToUpper)
-                End If
-            Next
+            Using trans As Transaction = cleardwg.TransactionManager.StartTransaction
+                Dim lays As ObjectId = cleardwg.LayoutDictionaryId
+                Dim layoutDict As DBDictionary = trans.GetObject(lays, OpenMode.ForRead)
+                For Each entry As DBDictionaryEntry In layoutDict
+                    Dim layId As ObjectId = entry.Value
+                    Dim lay As Layout = trans.GetObject(layId, OpenMode.ForRead)
+                    If Not lay.LayoutName.Equals(StringTable.GetString131()) Then
+                        out.Add(lay.LayoutName.ToUpper)
+                    End If
+                Next
+            End Using
         End Using
-        cleardwg.Dispose()
 
         Return out
     End Function
@@ -512,9 +511,8 @@ Public Class SSCreator
                 Dim errmsg As String = StringTable.GetString14()
                 Dim readFailed As Boolean = False
                 Try
-                    ' Worksheets that are missing are only recorded in errmsg. They stop the build
-                    ' only when another check below also fails, and then they are prefixed to that
-                    ' message.
+                    ' Worksheets that are missing are recorded in errmsg. They stop the build below,
+                    ' prefixed to the message of any other check that also fails.
                     Me.readCSVFile(xlsFileName, errmsg)
                 Catch ex As System.Exception
                     MessageBoxShow(StringTable.GetString170() & ex.Message)
@@ -585,8 +583,8 @@ Public Class SSCreator
 
                 ' Any problem collected above stops the build before the sheet set file is
                 ' touched.
-                If msg <> StringTable.GetString14() Then
-                    If errmsg <> StringTable.GetString14() Then msg = errmsg & StringTable.GetString186() & msg
+                If msg <> StringTable.GetString14() OrElse errmsg <> StringTable.GetString14() Then
+                    If errmsg <> StringTable.GetString14() Then msg = errmsg & If(msg = StringTable.GetString14(), msg, StringTable.GetString186() & msg)
                     ed.WriteMessage(StringTable.GetString187() & msg & StringTable.GetString18())
                     If Not SSCreator.prevDialogSuppressedInCode Then MsgBox(StringTable.GetString188() & msg, MsgBoxStyle.Critical)
                     Exit Try
@@ -757,7 +755,10 @@ Public Class SSCreator
                 If Not Me.CheckSheetNames() Then Exit Try
                 ' False means the run was cancelled at an existing-drawing prompt. The progress
                 ' form was already closed there.
-                If Not Me.CreateSheets(istart, sheetCount, subsetdwg, subsetSheetCat, purchasedPartner, purchasedNOpartner) Then Exit Sub
+                If Not Me.CreateSheets(istart, sheetCount, subsetdwg, subsetSheetCat, purchasedPartner, purchasedNOpartner) Then
+                    SSCreator.MessageboxRelease(StringTable.GetString222())
+                    Exit Sub
+                End If
 
                 ' Xrefs are attached after all rows are processed. Tags from several rows that
                 ' share a drawing are then combined, and each drawing is opened once.
@@ -844,7 +845,7 @@ Public Class SSCreator
                     Catch ex As System.Exception
                         MessageBoxShow(ex.Message)
                     End Try
-                    If File.Exists(fileforclean) Then MessageBoxShow(StringTable.GetString213() & filesetpath)
+                    If File.Exists(fileforclean) Then MessageBoxShow(StringTable.GetString213() & fileforclean)
                 End If
                 Me.updateProgress(100, StringTable.GetString217(), True)
                 AcCoreApp.UpdateScreen()
@@ -898,7 +899,7 @@ Public Class SSCreator
                 rowSheetNum = StringTable.GetString14()
                 rowSheetTitle = StringTable.GetString14()
                 rowSheetFile = StringTable.GetString14()
-                ReDim rowcustprops(XlsContent.GetUpperBound(1) - 10 + 1, 1)
+                ReDim rowcustprops(XlsContent.GetUpperBound(1), 1)
 
                 For colIndex2 As Integer = Me.XlsContent.GetLowerBound(1) To Me.XlsContent.GetUpperBound(1)
                     Dim currentVariableName As String = XlsContent(0, colIndex2).Trim.ToUpper
@@ -940,8 +941,7 @@ Public Class SSCreator
             Dim fifiCSV As FileInfo = New FileInfo(filename1)
             ' ReadWrite sharing lets the workbook be read while it is still open in another
             ' program.
-            Using xlsStream As FileStream = fifiCSV.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                Dim XlsPackage As New ExcelPackage(xlsStream)
+            Using xlsStream As FileStream = fifiCSV.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite), XlsPackage As New ExcelPackage(xlsStream)
                 Dim doc As ExcelWorkbook = XlsPackage.Workbook
                 Dim cellPath As String = StringTable.GetString14()
                 Try
@@ -1170,10 +1170,10 @@ Public Class SSCreator
                 SSFDataFile1ID = StringTable.GetString14()
                 SSFDataFile2 = StringTable.GetString14()
                 SSFDataFile2Dsc = StringTable.GetString14()
-                ' This makes room for the column count minus 9 custom-property columns. For
-                ' example, 14 columns give slots 0 to 4, and each unrecognised header takes the
-                ' next slot in column order.
-                ReDim rowcustprops(XlsContent.GetUpperBound(1) - 10 + 1, 1)
+                ' This makes room for one custom property per column. For example, 14 columns
+                ' give slots 0 to 13, and each unrecognised header takes the next slot in column
+                ' order.
+                ReDim rowcustprops(XlsContent.GetUpperBound(1), 1)
                 For colIndex As Integer = Me.XlsContent.GetLowerBound(1) To Me.XlsContent.GetUpperBound(1)
                     Dim colname As String = XlsContent(0, colIndex).Trim.ToUpper
                     Dim str As String = XlsContent(rowindex1, colIndex).Trim
@@ -1410,10 +1410,10 @@ Public Class SSCreator
                 Else
                     Me.CloseDrawingIfOpen(sheetPath)
                     Dim sheetDb As New Database(False, True)
-                    ' The drawing is closed in the editor first, because it is opened here without
-                    ' sharing and rewritten in place.
-                    sheetDb.ReadDwgFile(sheetPath, FileOpenMode.OpenForReadAndWriteNoShare, True, StringTable.GetString14())
                     Using sheetDb
+                        ' The drawing is closed in the editor first, because it is opened here
+                        ' without sharing and rewritten in place.
+                        sheetDb.ReadDwgFile(sheetPath, FileOpenMode.OpenForReadAndWriteNoShare, True, StringTable.GetString14())
                         Dim hasLayout As Boolean = False
                         Using trans As Transaction = sheetDb.TransactionManager.StartTransaction()
                             If DirectCast(trans.GetObject(sheetDb.LayoutDictionaryId, OpenMode.ForRead), DBDictionary).Contains(layoutName) Then
@@ -1510,8 +1510,8 @@ Public Class SSCreator
                 End If
                 Me.CloseDrawingIfOpen(dwgPath)
                 Dim db As New Database(False, True)
-                db.ReadDwgFile(dwgPath, FileOpenMode.OpenForReadAndWriteNoShare, True, StringTable.GetString14())
                 Using db
+                    db.ReadDwgFile(dwgPath, FileOpenMode.OpenForReadAndWriteNoShare, True, StringTable.GetString14())
                     ' All matching xrefs for one drawing are inserted in a single transaction and
                     ' saved once.
                     Using trans As Transaction = db.TransactionManager.StartTransaction()
@@ -1535,8 +1535,7 @@ Public Class SSCreator
                     doc.CloseAndDiscard()
                     ' If no document remains open, a new one is added, so MdiActiveDocument and
                     ' the ed field stay usable for later messages and progress output.
-                    If AcCoreApp.DocumentManager.Count <> 0 Then Exit For
-                    AcCoreApp.DocumentManager.Add(StringTable.GetString14())
+                    If AcCoreApp.DocumentManager.Count = 0 Then AcCoreApp.DocumentManager.Add(StringTable.GetString14())
                     ed = AcCoreApp.DocumentManager.MdiActiveDocument.Editor
                     Return
                 End If
@@ -1572,9 +1571,10 @@ Public Class SSCreator
                         lid = lTable.Add(ltr)
                         trans.AddNewlyCreatedDBObject(ltr, True)
                     Catch ex As System.Exception
+                        MessageBoxShow("The layer " & xrefItem.layer & " could not be created: " & ex.Message)
                     End Try
                 End If
-                br.LayerId = lid
+                If lid.IsValid Then br.LayerId = lid
             End If
             DirectCast(trans.GetObject(lt(BlockTableRecord.ModelSpace), OpenMode.ForWrite), BlockTableRecord).AppendEntity(br)
             trans.AddNewlyCreatedDBObject(br, True)
