@@ -612,7 +612,7 @@ Public Class SSCreator
                     If SSCreator.prevDialogSuppressedInCode Then
                         SSCreator.existingDstAction = SSCreator.existingDstAction.ToLower
                         If SSCreator.existingDstAction.StartsWith(StringTable.GetString190()) Then
-                            Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, ErrorStatus), StringTable.GetString194())
+                            Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString194())
                         ElseIf SSCreator.existingDstAction = StringTable.GetString191() Then
                             existing = True
                             ssfpath = filesetpath
@@ -664,7 +664,7 @@ Public Class SSCreator
                             Loop While File.Exists(backupSSF)
                             File.Copy(filesetpath, backupSSF)
                         Else
-                            Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, ErrorStatus), StringTable.GetString194())
+                            Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString194())
                         End If
                     End If
                 End If
@@ -680,7 +680,7 @@ Public Class SSCreator
                         Dim theMessage2 As String = StringTable.GetString195() & Me.defaultLayoutName & StringTable.GetString196() & Me.filename & StringTable.GetString197()
                         Do
                             s1 = Me.PromptSelectLayout(LayoutsInTemplate, theMessage2)
-                            If s1 < 0 Then Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, ErrorStatus), StringTable.GetString198())
+                            If s1 < 0 Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString198())
                             ' A number above the list length repeats the prompt. The warning
                             ' prefix is added only once.
                             If s1 < LayoutsInTemplate.Count Then Exit Do
@@ -702,7 +702,7 @@ Public Class SSCreator
                         File.Delete(Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & StringTable.GetString202())
                     Catch
                     End Try
-                    If File.Exists(filesetpath) Then Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, ErrorStatus), StringTable.GetString203())
+                    If File.Exists(filesetpath) Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString203())
                 End If
 
                 Me.sset.CreateSheetSet(Me.subPrjname, Me.sheetSetFolder, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.Overrides_Discipline))
@@ -1261,7 +1261,7 @@ Public Class SSCreator
                         Exit Try
                     ElseIf sheetTitle = StringTable.GetString14() Then
                         totalnumberofitems -= 1
-                        Throw New Autodesk.AutoCAD.Runtime.Exception(CType(338, ErrorStatus), StringTable.GetString286())
+                        Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.CreateInvalidName, StringTable.GetString286())
                     End If
                     Dim sheetFolder As String
                     Dim sheetPath As String

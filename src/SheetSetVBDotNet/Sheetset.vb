@@ -156,7 +156,7 @@ Public Class Sheetset
             templateDb.CloseInput(True)
             Using sheetDb As New Database(True, True)
                 If Not SSCreator.CopyLayout(templateDb, sheetDb, templateLayout, layoutName) Then
-                    Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, Autodesk.AutoCAD.Runtime.ErrorStatus), StringTable.GetString312() & templateLayout & StringTable.GetString313() & templateFile & StringTable.GetString152())
+                    Throw New Autodesk.AutoCAD.Runtime.Exception(Autodesk.AutoCAD.Runtime.ErrorStatus.FileAccessErr, StringTable.GetString312() & templateLayout & StringTable.GetString313() & templateFile & StringTable.GetString152())
                 End If
                 sheetDb.SaveAs(dwgPath, DwgVersion.Current)
             End Using
@@ -177,7 +177,7 @@ Public Class Sheetset
             prop.SetValue(value)
             owner.GetCustomPropertyBag.SetProperty(name, prop)
         Catch ex As System.Exception
-            Throw New Autodesk.AutoCAD.Runtime.Exception(CType(362, Autodesk.AutoCAD.Runtime.ErrorStatus), ex.Message)
+            Throw New Autodesk.AutoCAD.Runtime.Exception(Autodesk.AutoCAD.Runtime.ErrorStatus.FileAccessErr, ex.Message)
         Finally
             UnlockDatabase()
         End Try

@@ -28,7 +28,7 @@ Namespace Autodesk.AutoCAD.Runtime
         Sub Terminate()
     End Interface
 
-    ''' <summary>Only the statuses the plug-in casts (338, 362) and those the stand-in raises.</summary>
+    ''' <summary>Only the statuses the plug-in raises (CreateInvalidName, FileAccessErr) and those the stand-in raises.</summary>
     Public Enum ErrorStatus
         OK = 0
         InvalidInput = 3
