@@ -24,15 +24,15 @@ Public Class SSCreator
     ''' </summary>
     Public Function addNODXrecordString(ByRef db As Database, ByRef trans As Transaction, ByVal NODname As String, ByVal XrecordName As String, ByVal XrecordValue As String) As Boolean
         Try
-            Dim acLyDict As DBDictionary = trans.GetObject(db.NamedObjectsDictionaryId, OpenMode.ForWrite, False)
+            Dim namedObjects As DBDictionary = trans.GetObject(db.NamedObjectsDictionaryId, OpenMode.ForWrite, False)
             Dim DictNOD As DBDictionary
             Try
                 ' GetAt throws when the key is absent, and that exception is what triggers
                 ' creating the dictionary.
-                DictNOD = trans.GetObject(acLyDict.GetAt(NODname), OpenMode.ForWrite)
+                DictNOD = trans.GetObject(namedObjects.GetAt(NODname), OpenMode.ForWrite)
             Catch
                 DictNOD = New DBDictionary
-                acLyDict.SetAt(NODname, DictNOD)
+                namedObjects.SetAt(NODname, DictNOD)
                 trans.AddNewlyCreatedDBObject(DictNOD, True)
             End Try
 
@@ -57,10 +57,10 @@ Public Class SSCreator
     ''' dictionary, a missing record, or no data, yields defaultValue.
     ''' </summary>
     Public Function getNODXrecordString(ByRef db As Database, ByRef trans As Transaction, ByVal NODname As String, ByVal XrecordName As String, ByVal defaultValue As String) As String
-        Dim acLyDict As DBDictionary = trans.GetObject(db.NamedObjectsDictionaryId, OpenMode.ForRead, False)
+        Dim namedObjects As DBDictionary = trans.GetObject(db.NamedObjectsDictionaryId, OpenMode.ForRead, False)
         Try
             Dim DictNOD As DBDictionary
-            DictNOD = trans.GetObject(acLyDict.GetAt(NODname), OpenMode.ForRead)
+            DictNOD = trans.GetObject(namedObjects.GetAt(NODname), OpenMode.ForRead)
             Try
                 Return DirectCast(trans.GetObject(DictNOD.GetAt(XrecordName), OpenMode.ForRead), Xrecord).Data.AsArray(0).Value.ToString
             Catch 'there is no Xrecord with that name in the dictionary (haven't been stored yet)
@@ -101,11 +101,11 @@ Public Class SSCreator
 
         Dim value As String
         For r As Integer = 1 To lRow
-            Dim rngc As ExcelRow = wSh.Row(r)
+            Dim sheetRow As ExcelRow = wSh.Row(r)
             For c As Integer = 1 To lCol
                 Dim cellValue As Object = wSh.Cells(r, c).Text
                 If cellValue Is Nothing Then cellValue = StringTable.GetString14()
-                If rngc.Hidden Then cellValue = StringTable.GetString14()
+                If sheetRow.Hidden Then cellValue = StringTable.GetString14()
                 value = cellValue.ToString()
                 If Not NoTrim Then value = value.Trim
                 out(r - 1, c - 1) = value
@@ -414,12 +414,12 @@ Public Class SSCreator
         Private custprops As String(,) = Nothing
         Private sheetcustprops As String(,) = Nothing
         Private XlsContent(,) As String = Nothing
-        Private Overrides_Discipline As Object = StringTable.GetString14()
+        Private pageSetupOverrides As Object = StringTable.GetString14()
         Private FieldNumber As String = StringTable.GetString14()
         Private FieldNumberLabel As String = StringTable.GetString14()
         Private custompropfolder As String() = {}
         Private CalloutBlocks As String(,) = Nothing
-        Private csvFixedPropertiesKeyword As List(Of String) = New List(Of String)({StringTable.GetString152(), StringTable.GetString77(), StringTable.GetString109(), StringTable.GetString153(), StringTable.GetString154(), StringTable.GetString155(), StringTable.GetString147(), StringTable.GetString156(), StringTable.GetString157(), StringTable.GetString158(), StringTable.GetString159(), StringTable.GetString160()})
+        Private fixedKeywords As List(Of String) = New List(Of String)({StringTable.GetString152(), StringTable.GetString77(), StringTable.GetString109(), StringTable.GetString153(), StringTable.GetString154(), StringTable.GetString155(), StringTable.GetString147(), StringTable.GetString156(), StringTable.GetString157(), StringTable.GetString158(), StringTable.GetString159(), StringTable.GetString160()})
         Private xrefs As List(Of Xref)
         Private dwgXrefTags As Dictionary(Of String, String)
         Private filename As String = StringTable.GetString14()
@@ -435,10 +435,10 @@ Public Class SSCreator
         Private subsetName As String = StringTable.GetString14() 'name of the subset
         Private xrefTags As String = StringTable.GetString14()
         Private sheetLayoutName As String = StringTable.GetString14()
-        Private SSFDataFile1 As String = StringTable.GetString14()
-        Private SSFDataFile1ID As String = StringTable.GetString14()
-        Private SSFDataFile2 As String = StringTable.GetString14()
-        Private SSFDataFile2Dsc As String = StringTable.GetString14()
+        Private revisionNumber As String = StringTable.GetString14()
+        Private revisionDate As String = StringTable.GetString14()
+        Private issuePurpose As String = StringTable.GetString14()
+        Private category As String = StringTable.GetString14()
         Private rowcustprops As String(,) = Nothing
         Private UseStyle As String = StringTable.GetString14()
         Private currentConsoleProgress As ProgressionBarX
@@ -496,7 +496,7 @@ Public Class SSCreator
                         Exit Try
                     End If
                 End If
-                ' This must be set before readCSVFile, because checkValidPath resolves every
+                ' This must be set before readWorkbook, because checkValidPath resolves every
                 ' relative path read from the workbook against this folder.
                 DWGDirectory = Path.GetDirectoryName(xlsFileName)
 
@@ -513,7 +513,7 @@ Public Class SSCreator
                 Try
                     ' Worksheets that are missing are recorded in errmsg. They stop the build below,
                     ' prefixed to the message of any other check that also fails.
-                    Me.readCSVFile(xlsFileName, errmsg)
+                    Me.readWorkbook(xlsFileName, errmsg)
                 Catch ex As System.Exception
                     MessageBoxShow(StringTable.GetString170() & ex.Message)
                     readFailed = True
@@ -616,51 +616,51 @@ Public Class SSCreator
                         ElseIf SSCreator.existingDstAction = StringTable.GetString191() Then
                             existing = True
                             ssfpath = filesetpath
-                            Dim f3 As Integer = 1
+                            Dim number As Integer = 1
                             Do
-                                f3 += 1
+                                number += 1
                                 ' The counter starts at 2 and the first unused name wins. If the
                                 ' numbered-2 file exists, number 3 is tried, and so on.
-                                backupSSF = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & f3.ToString & StringTable.GetString105()
+                                backupSSF = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                             Loop While File.Exists(backupSSF)
                             File.Copy(filesetpath, backupSSF)
                         ElseIf SSCreator.existingDstAction.StartsWith(StringTable.GetString192()) Then
                             existing = True
                             ssfpath = filesetpath
-                            Dim f2 As Integer = 1
+                            Dim number As Integer = 1
                             Do
-                                f2 += 1
-                                filesetpath = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & f2.ToString & StringTable.GetString105()
+                                number += 1
+                                filesetpath = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                             Loop While File.Exists(filesetpath)
                             ' The project name takes the same number, so the set created below is
                             ' written to the new numbered file and not to the original.
-                            Me.subPrjname = Me.subPrjname & f2.ToString
+                            Me.subPrjname = Me.subPrjname & number.ToString
                         Else
                             ssfpath = filesetpath
                         End If
                     Else
                         Dim fSSE As New frmSheetSetExists 'ask for overwrite
                         fSSE.lbMessage.Text = fSSE.lbMessage.Text.Replace(StringTable.GetString193(), filesetpath)
-                        Dim s As WinForms.DialogResult
-                        s = AcApp.ShowModalDialog(fSSE)
-                        If s = fSSE.cmdOverwrite.DialogResult Then
+                        Dim choice As WinForms.DialogResult
+                        choice = AcApp.ShowModalDialog(fSSE)
+                        If choice = fSSE.cmdOverwrite.DialogResult Then
                             ssfpath = filesetpath
-                        ElseIf s = fSSE.cmdMerge.DialogResult Then
+                        ElseIf choice = fSSE.cmdMerge.DialogResult Then
                             existing = True
                             ssfpath = filesetpath
-                            Dim f2 As Integer = 1
+                            Dim number As Integer = 1
                             Do
-                                f2 += 1
-                                filesetpath = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & f2.ToString & StringTable.GetString105()
+                                number += 1
+                                filesetpath = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                             Loop While File.Exists(filesetpath)
-                            Me.subPrjname = Me.subPrjname & f2.ToString
-                        ElseIf s = fSSE.cmdMerge2.DialogResult Then
+                            Me.subPrjname = Me.subPrjname & number.ToString
+                        ElseIf choice = fSSE.cmdMerge2.DialogResult Then
                             existing = True
                             ssfpath = filesetpath
-                            Dim f2 As Integer = 1
+                            Dim number As Integer = 1
                             Do
-                                f2 += 1
-                                backupSSF = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & f2.ToString & StringTable.GetString105()
+                                number += 1
+                                backupSSF = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                             Loop While File.Exists(backupSSF)
                             File.Copy(filesetpath, backupSSF)
                         Else
@@ -671,22 +671,22 @@ Public Class SSCreator
 
                 Dim LayoutsInTemplate As List(Of String) = ListLayoutsInDWG(Me.filename)
                 If Not LayoutsInTemplate.Contains(Me.defaultLayoutName.ToUpper) Then
-                    Dim s1 As Integer
+                    Dim layoutIndex As Integer
                     If SSCreator.prevDialogSuppressedInCode Then
                         ' Without dialogs, the first layout listed in the template is used.
-                        s1 = 0
-                        Me.defaultLayoutName = LayoutsInTemplate(s1)
+                        layoutIndex = 0
+                        Me.defaultLayoutName = LayoutsInTemplate(layoutIndex)
                     Else
-                        Dim theMessage2 As String = StringTable.GetString195() & Me.defaultLayoutName & StringTable.GetString196() & Me.filename & StringTable.GetString197()
+                        Dim layoutPrompt As String = StringTable.GetString195() & Me.defaultLayoutName & StringTable.GetString196() & Me.filename & StringTable.GetString197()
                         Do
-                            s1 = Me.PromptSelectLayout(LayoutsInTemplate, theMessage2)
-                            If s1 < 0 Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString198())
+                            layoutIndex = Me.PromptSelectLayout(LayoutsInTemplate, layoutPrompt)
+                            If layoutIndex < 0 Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString198())
                             ' A number above the list length repeats the prompt. The warning
                             ' prefix is added only once.
-                            If s1 < LayoutsInTemplate.Count Then Exit Do
-                            If Not theMessage2.Contains(StringTable.GetString199()) Then theMessage2 = StringTable.GetString200() & theMessage2
+                            If layoutIndex < LayoutsInTemplate.Count Then Exit Do
+                            If Not layoutPrompt.Contains(StringTable.GetString199()) Then layoutPrompt = StringTable.GetString200() & layoutPrompt
                         Loop
-                        Me.defaultLayoutName = LayoutsInTemplate(s1)
+                        Me.defaultLayoutName = LayoutsInTemplate(layoutIndex)
                     End If
                 End If
 
@@ -705,17 +705,17 @@ Public Class SSCreator
                     If File.Exists(filesetpath) Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString203())
                 End If
 
-                Me.sset.CreateSheetSet(Me.subPrjname, Me.sheetSetFolder, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.Overrides_Discipline))
+                Me.sset.CreateSheetSet(Me.subPrjname, Me.sheetSetFolder, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.pageSetupOverrides))
 
                 ' If creation failed, the set is written to the first unused number starting at 1.
                 ' That file is copied over filesetpath near the end and then deleted.
                 If Me.sset.GetSheetSet Is Nothing Then
-                    Dim c1 As Integer = 0
+                    Dim number As Integer = 0
                     Do
-                        c1 += 1
-                        SheetSetFilename = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & c1.ToString & StringTable.GetString105()
+                        number += 1
+                        SheetSetFilename = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                     Loop While File.Exists(SheetSetFilename)
-                    Me.sset.CreateSheetSet(Me.subPrjname, SheetSetFilename, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.Overrides_Discipline))
+                    Me.sset.CreateSheetSet(Me.subPrjname, SheetSetFilename, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.pageSetupOverrides))
                     If Me.sset.GetSheetSet Is Nothing Then
                         If SSCreator.prevDialogSuppressedInCode Then
                             ed.WriteMessage(StringTable.GetString204())
@@ -743,19 +743,19 @@ Public Class SSCreator
                 Me.updateProgress(15, StringTable.GetString207(), False)
                 '---------------------------- EACH LOOP
                 Dim subsetdwg As IAcSmSubset = Nothing
-                Dim subsetSheetCat As New List(Of String)
+                Dim checkedTemplates As New List(Of String)
                 Dim sheetCount As Integer = 0
                 MessageBoxSuppress()
                 ' Row 0 of the sheet list is the header, so the upper bound equals the number of
                 ' data rows. For example, 11 rows read give 10 items.
-                Dim istart As Integer = Me.XlsContent.GetUpperBound(0) 'count of items to update
+                Dim itemCount As Integer = Me.XlsContent.GetUpperBound(0) 'count of items to update
 
                 ' Names are validated for every row before any sheet is created, so one bad row
                 ' stops the whole build before any drawing changes.
                 If Not Me.CheckSheetNames() Then Exit Try
                 ' False means the run was cancelled at an existing-drawing prompt. The progress
                 ' form was already closed there.
-                If Not Me.CreateSheets(istart, sheetCount, subsetdwg, subsetSheetCat, purchasedPartner, purchasedNOpartner) Then
+                If Not Me.CreateSheets(itemCount, sheetCount, subsetdwg, checkedTemplates, purchasedPartner, purchasedNOpartner) Then
                     SSCreator.MessageboxRelease(StringTable.GetString222())
                     Exit Sub
                 End If
@@ -822,21 +822,21 @@ Public Class SSCreator
                 ' The progress form is closed before the merge, which can take a while.
                 If existing Then 'clean up
                     Me.updateProgress(100, StringTable.GetString215(), True)
-                    Dim error2 As String = StringTable.GetString14()
+                    Dim mergeMessages As String = StringTable.GetString14()
                     Dim fileforclean As String
                     If Not String.IsNullOrEmpty(backupSSF) Then
                         fileforclean = backupSSF
                         ' The backup copy of the original is merged into the newly built set, then
                         ' removed below.
-                        If Not DstXmlSync.XmlMerger.ConvertDstFiles(filesetpath, New String() {backupSSF}, error2) Then
-                            MessageBoxShow(error2)
+                        If Not DstXmlSync.XmlMerger.ConvertDstFiles(filesetpath, New String() {backupSSF}, mergeMessages) Then
+                            MessageBoxShow(mergeMessages)
                         End If
                     Else
                         fileforclean = filesetpath
                         ' The newly built numbered set is merged into the original file, which
                         ' keeps its name. The numbered file is removed below.
-                        If Not DstXmlSync.XmlMerger.ConvertDstFiles(ssfpath, New String() {filesetpath}, error2) Then
-                            MessageBoxShow(error2)
+                        If Not DstXmlSync.XmlMerger.ConvertDstFiles(ssfpath, New String() {filesetpath}, mergeMessages) Then
+                            MessageBoxShow(mergeMessages)
                         End If
                     End If
                     Try
@@ -873,14 +873,14 @@ Public Class SSCreator
         ''' This returns False when the name contains any fixed keyword. In path mode GetString77 is
         ''' allowed, so subset names may contain it.
         ''' </summary>
-        Private Function getPreprocessorVariable(ByVal VariableName As String, Optional PathMode As Boolean = False) As Object
-            Dim isFixedVariable As Boolean
-            For Each PropFixed As String In Me.csvFixedPropertiesKeyword
-                isFixedVariable = False
-                If PathMode AndAlso PropFixed = StringTable.GetString77() Then
-                    isFixedVariable = True
+        Private Function hasNoFixedKeyword(ByVal name As String, Optional PathMode As Boolean = False) As Object
+            Dim isAllowed As Boolean
+            For Each keyword As String In Me.fixedKeywords
+                isAllowed = False
+                If PathMode AndAlso keyword = StringTable.GetString77() Then
+                    isAllowed = True
                 End If
-                If Not isFixedVariable AndAlso VariableName.Contains(PropFixed) Then
+                If Not isAllowed AndAlso name.Contains(keyword) Then
                     Return False 'if we have an invalid value in name
                 End If
             Next
@@ -894,34 +894,34 @@ Public Class SSCreator
         Private Function CheckSheetNames() As Boolean
             Dim rep As String = StringTable.GetString14()
             Dim rowSubsetName, rowSheetNum, rowSheetTitle, rowSheetFile As String
-            For rowindex1 As Integer = Me.XlsContent.GetLowerBound(0) + 1 To Me.XlsContent.GetUpperBound(0)
+            For rowIndex As Integer = Me.XlsContent.GetLowerBound(0) + 1 To Me.XlsContent.GetUpperBound(0)
                 rowSubsetName = StringTable.GetString14()
                 rowSheetNum = StringTable.GetString14()
                 rowSheetTitle = StringTable.GetString14()
                 rowSheetFile = StringTable.GetString14()
                 ReDim rowcustprops(XlsContent.GetUpperBound(1), 1)
 
-                For colIndex2 As Integer = Me.XlsContent.GetLowerBound(1) To Me.XlsContent.GetUpperBound(1)
-                    Dim currentVariableName As String = XlsContent(0, colIndex2).Trim.ToUpper
+                For colIndex As Integer = Me.XlsContent.GetLowerBound(1) To Me.XlsContent.GetUpperBound(1)
+                    Dim currentVariableName As String = XlsContent(0, colIndex).Trim.ToUpper
                     Select Case currentVariableName
                         Case StringTable.GetString223()
-                            rowSheetNum = XlsContent(rowindex1, colIndex2).Trim
+                            rowSheetNum = XlsContent(rowIndex, colIndex).Trim
                         Case StringTable.GetString224()
-                            rowSheetTitle = XlsContent(rowindex1, colIndex2).Trim
+                            rowSheetTitle = XlsContent(rowIndex, colIndex).Trim
                         Case StringTable.GetString225()
-                            rowSheetFile = XlsContent(rowindex1, colIndex2).Trim
+                            rowSheetFile = XlsContent(rowIndex, colIndex).Trim
                         Case StringTable.GetString226()
-                            rowSubsetName = XlsContent(rowindex1, colIndex2).Trim
+                            rowSubsetName = XlsContent(rowIndex, colIndex).Trim
                     End Select
                 Next
 
-                Dim ss() As String = {rowSheetNum, rowSheetTitle, rowSheetFile}
-                For Each s As String In ss
-                    If Not getPreprocessorVariable(s, False) Then
-                        rep = rep & StringTable.GetString18() & s
+                Dim names() As String = {rowSheetNum, rowSheetTitle, rowSheetFile}
+                For Each name As String In names
+                    If Not hasNoFixedKeyword(name, False) Then
+                        rep = rep & StringTable.GetString18() & name
                     End If
                 Next
-                If Not getPreprocessorVariable(rowSubsetName, True) Then
+                If Not hasNoFixedKeyword(rowSubsetName, True) Then
                     rep = rep & StringTable.GetString18() & rowSubsetName
                 End If
             Next
@@ -933,15 +933,15 @@ Public Class SSCreator
             Return True
         End Function
 
-        Private Sub readCSVFile(ByVal filename1 As String, ByRef errmsg As String)
-            Dim getCSVSheet As Boolean = False
+        Private Sub readWorkbook(ByVal workbookPath As String, ByRef errmsg As String)
+            Dim getSettingsSheet As Boolean = False
             Dim getXlsList As Boolean = False
             Dim getCustomProperty As Boolean = False
             Dim getSheetCustomProperty As Boolean = False
-            Dim fifiCSV As FileInfo = New FileInfo(filename1)
+            Dim workbookFile As FileInfo = New FileInfo(workbookPath)
             ' ReadWrite sharing lets the workbook be read while it is still open in another
             ' program.
-            Using xlsStream As FileStream = fifiCSV.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite), XlsPackage As New ExcelPackage(xlsStream)
+            Using xlsStream As FileStream = workbookFile.Open(FileMode.Open, FileAccess.Read, FileShare.ReadWrite), XlsPackage As New ExcelPackage(xlsStream)
                 Dim doc As ExcelWorkbook = XlsPackage.Workbook
                 Dim cellPath As String = StringTable.GetString14()
                 Try
@@ -952,7 +952,7 @@ Public Class SSCreator
                         Dim content(,) As String = Nothing
                         Select Case wSh.Name.ToLower
                             Case StringTable.GetString230()
-                                getCSVSheet = True
+                                getSettingsSheet = True
                                 content = readSheet(wSh, True)
                                 For j As Integer = content.GetLowerBound(0) To content.GetUpperBound(0)
                                     Dim varname As String = content(j, 0).Trim.ToLower
@@ -992,8 +992,8 @@ Public Class SSCreator
                                             FieldNumber = content(j, 1).Trim
                                             checkValidPath(FieldNumber, False)
                                         Case StringTable.GetString251()
-                                            Overrides_Discipline = content(j, 1).Trim
-                                            checkValidPath(Overrides_Discipline, False)
+                                            pageSetupOverrides = content(j, 1).Trim
+                                            checkValidPath(pageSetupOverrides, False)
                                         Case StringTable.GetString252()
                                             FieldNumberLabel = content(j, 1).Trim
                                         Case StringTable.GetString253()
@@ -1058,7 +1058,7 @@ Public Class SSCreator
                                 Me.ReadXrefTable(content)
                         End Select
                     Next
-                    If Not getCSVSheet Then errmsg = StringTable.GetString257()
+                    If Not getSettingsSheet Then errmsg = StringTable.GetString257()
                     If Not getXlsList Then errmsg = errmsg & StringTable.GetString258()
                     errmsg = errmsg.Trim
                     If Not getCustomProperty Then errmsg = errmsg & StringTable.GetString259()
@@ -1149,12 +1149,12 @@ Public Class SSCreator
         ''' <param name="totalnumberofitems">count of items to create</param>
         ''' <param name="sheetCounter">count of sheets created</param>
         ''' <param name="subsetdwg"></param>
-        ''' <param name="subsetSheetCat"></param>
+        ''' <param name="checkedTemplates"></param>
         ''' <param name="Partner">user's purchased as partner.</param>
         ''' <param name="Noparta">user's purchased without partner.</param>
         ''' <remarks></remarks>
-        Private Function CreateSheets(ByRef totalnumberofitems As Integer, ByRef sheetCounter As Integer, ByRef subsetdwg As IAcSmSubset, ByVal subsetSheetCat As List(Of String), ByVal Partner As Boolean, ByVal Noparta As Boolean) As Boolean
-            For rowindex1 As Integer = Me.XlsContent.GetLowerBound(0) + 1 To Me.XlsContent.GetUpperBound(0) 'monitor line per line excel sheet content
+        Private Function CreateSheets(ByRef totalnumberofitems As Integer, ByRef sheetCounter As Integer, ByRef subsetdwg As IAcSmSubset, ByVal checkedTemplates As List(Of String), ByVal Partner As Boolean, ByVal Noparta As Boolean) As Boolean
+            For rowIndex As Integer = Me.XlsContent.GetLowerBound(0) + 1 To Me.XlsContent.GetUpperBound(0) 'monitor line per line excel sheet content
                 Dim propIndex As Integer = 0
                 subsetName = StringTable.GetString14()
                 Dim subsetPath As String = StringTable.GetString14()
@@ -1166,17 +1166,17 @@ Public Class SSCreator
                 SheetLayoutTmplLayout = StringTable.GetString14()
                 SheetLayoutTmplDWT = StringTable.GetString14()
                 sheetLayoutName = StringTable.GetString14()
-                SSFDataFile1 = StringTable.GetString14()
-                SSFDataFile1ID = StringTable.GetString14()
-                SSFDataFile2 = StringTable.GetString14()
-                SSFDataFile2Dsc = StringTable.GetString14()
+                revisionNumber = StringTable.GetString14()
+                revisionDate = StringTable.GetString14()
+                issuePurpose = StringTable.GetString14()
+                category = StringTable.GetString14()
                 ' This makes room for one custom property per column. For example, 14 columns
                 ' give slots 0 to 13, and each unrecognised header takes the next slot in column
                 ' order.
                 ReDim rowcustprops(XlsContent.GetUpperBound(1), 1)
                 For colIndex As Integer = Me.XlsContent.GetLowerBound(1) To Me.XlsContent.GetUpperBound(1)
                     Dim colname As String = XlsContent(0, colIndex).Trim.ToUpper
-                    Dim str As String = XlsContent(rowindex1, colIndex).Trim
+                    Dim str As String = XlsContent(rowIndex, colIndex).Trim
                     Select Case colname
                         Case StringTable.GetString223()
                             sheetNum = str
@@ -1192,9 +1192,9 @@ Public Class SSCreator
                         Case StringTable.GetString278()
                             sheetLayoutName = str
                         Case StringTable.GetString279()
-                            ' LastProperties uses the untrimmed cell and substitutes UseStyle when
+                            ' ValueOrDefault uses the untrimmed cell and substitutes UseStyle when
                             ' the trimmed text equals GetString14.
-                            sheetDescription = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                            sheetDescription = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                         Case StringTable.GetString226()
                             subsetName = str
                         Case StringTable.GetString227()
@@ -1208,24 +1208,24 @@ Public Class SSCreator
                                 End If
                             End If
                         Case StringTable.GetString280()
-                            SSFDataFile1 = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                            revisionNumber = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                         Case StringTable.GetString281()
-                            SSFDataFile1ID = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                            revisionDate = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                         Case StringTable.GetString282()
-                            SSFDataFile2 = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                            issuePurpose = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                         Case StringTable.GetString283()
-                            SSFDataFile2Dsc = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                            category = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                         Case Else
                             If colname.Contains(StringTable.GetString285()) Then
                                 xrefTags = str
                             Else 'means we have custom properties
                                 rowcustprops(propIndex, 0) = XlsContent(0, colIndex).Trim
-                                rowcustprops(propIndex, 1) = CStr(LastProperties(XlsContent(rowindex1, colIndex)))
+                                rowcustprops(propIndex, 1) = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
                                 propIndex += 1
                             End If
                     End Select
                 Next
-                Dim sheetdesciplinedesctiption As String = StringTable.GetString14()
+                Dim subsetMessage As String = StringTable.GetString14()
                 subsetdwg = Nothing
                 'If we choose to create a new subset and there's no path for it take the root directory path
                 If subsetName <> StringTable.GetString14() Then
@@ -1236,8 +1236,8 @@ Public Class SSCreator
                             subsetPath = sset.GetSheetSet.GetNewSheetLocation.GetFileName
                         End If
                     End If
-                    subsetdwg = Me.sset.CreateSubSet(subsetName, subsetPath, sheetdesciplinedesctiption)
-                    If sheetdesciplinedesctiption <> StringTable.GetString14() Then MessageBoxShow(sheetdesciplinedesctiption)
+                    subsetdwg = Me.sset.CreateSubSet(subsetName, subsetPath, subsetMessage)
+                    If subsetMessage <> StringTable.GetString14() Then MessageBoxShow(subsetMessage)
                 End If
                 If sheetFileName = StringTable.GetString14() Then
                     If sheetNum = StringTable.GetString14() Then
@@ -1252,11 +1252,11 @@ Public Class SSCreator
                     ' with a number but no title is rejected, and in both cases the row is removed
                     ' from the item total.
                     If sheetTitle = StringTable.GetString14() And sheetFileName = StringTable.GetString14() Then
-                        ' totalnumberofitems is passed ByRef from istart, so rows that are not
+                        ' totalnumberofitems is passed ByRef from itemCount, so rows that are not
                         ' sheets stop inflating the progress denominator.
                         totalnumberofitems -= 1
                         If Not subsetdwg Is Nothing Then
-                            Me.addSubsetProperty(subsetdwg, SheetLayoutTmplDWT, SheetLayoutTmplLayout, subsetSheetCat)
+                            Me.setDefaultTemplate(subsetdwg, SheetLayoutTmplDWT, SheetLayoutTmplLayout, checkedTemplates)
                         End If
                         Exit Try
                     ElseIf sheetTitle = StringTable.GetString14() Then
@@ -1335,14 +1335,14 @@ Public Class SSCreator
 
                     ' The default template is set before the sheet is added, because AddSheetToSet
                     ' takes its template from the subset's or sheet set's current default layout.
-                    Me.addSubsetProperty(subsetdwg, SheetLayoutTmplDWT, SheetLayoutTmplLayout, subsetSheetCat)
+                    Me.setDefaultTemplate(subsetdwg, SheetLayoutTmplDWT, SheetLayoutTmplLayout, checkedTemplates)
                     sheetComponent = Me.AddSheetToSet(subsetdwg, sheetFolder)
 
                     ' The call above assigns the row's template to the sheet set itself when the
                     ' row has no subset, so the workbook's default file and layout are put back
                     ' here. Passing Nothing as the cache skips the layout check.
                     If subsetdwg Is Nothing AndAlso SheetLayoutTmplDWT <> StringTable.GetString14() Then
-                        Me.addSubsetProperty(Nothing, filename, defaultLayoutName, Nothing)
+                        Me.setDefaultTemplate(Nothing, filename, defaultLayoutName, Nothing)
                     End If
                     If sheetComponent Is Nothing Then Exit Try
 
@@ -1370,7 +1370,7 @@ Public Class SSCreator
                     MsgBox(StringTable.GetString301(), MsgBoxStyle.OkOnly, StringTable.GetString10())
                     Exit For
                 End If
-            Next rowindex1
+            Next rowIndex
 
             Return True
         End Function
@@ -1403,7 +1403,7 @@ Public Class SSCreator
                 ' already exists. The else branch then opens that drawing instead of creating a
                 ' new one.
                 If Not createdSheets.Contains(sheetPath) AndAlso Not createdSheets.Contains(StringTable.GetString288() & sheetPath) Then
-                    newSheet = sset.AddSheet(subset, sheetFileName.Remove(sheetFileName.Length - 4, 4), sheetTitle, sheetNum, sheetDescription, SSFDataFile1, SSFDataFile1ID, SSFDataFile2, SSFDataFile2Dsc, layoutName, StringTable.GetString14())
+                    newSheet = sset.AddSheet(subset, sheetFileName.Remove(sheetFileName.Length - 4, 4), sheetTitle, sheetNum, sheetDescription, revisionNumber, revisionDate, issuePurpose, category, layoutName, StringTable.GetString14())
                     createdSheets.Add(sheetPath)
                 ElseIf templateRef Is Nothing Then
                     MessageBoxShow(StringTable.GetString303() & sheetTitle)
@@ -1443,7 +1443,7 @@ Public Class SSCreator
                         End If
                     End Using
                     Try
-                        newSheet = sset.AddSheet(subset, sheetFileName.Remove(sheetFileName.Length - 4, 4), sheetTitle, sheetNum, sheetDescription, SSFDataFile1, SSFDataFile1ID, SSFDataFile2, SSFDataFile2Dsc, layoutName, sheetFolder & StringTable.GetString77() & sheetFileName)
+                        newSheet = sset.AddSheet(subset, sheetFileName.Remove(sheetFileName.Length - 4, 4), sheetTitle, sheetNum, sheetDescription, revisionNumber, revisionDate, issuePurpose, category, layoutName, sheetFolder & StringTable.GetString77() & sheetFileName)
                     Catch ex As System.Exception
                         ed.WriteMessage(StringTable.GetString305() & ex.Message)
                     End Try
@@ -1542,10 +1542,10 @@ Public Class SSCreator
             Next
         End Sub
 
-        Public Sub InsertXref(ByVal dataXREF As Database, ByVal trans As Transaction, ByVal xrefItem As Xref)
-            Dim lt As BlockTable = trans.GetObject(dataXREF.BlockTableId, OpenMode.ForRead)
+        Public Sub InsertXref(ByVal hostDb As Database, ByVal trans As Transaction, ByVal xrefItem As Xref)
+            Dim lt As BlockTable = trans.GetObject(hostDb.BlockTableId, OpenMode.ForRead)
             'Create a new external reference
-            Dim newXref As ObjectId = dataXREF.AttachXref(xrefItem.filepath, Path.GetFileNameWithoutExtension(xrefItem.filepath))
+            Dim newXref As ObjectId = hostDb.AttachXref(xrefItem.filepath, Path.GetFileNameWithoutExtension(xrefItem.filepath))
             If Not newXref.IsValid Then
                 MessageBoxShow(StringTable.GetString311() & xrefItem.filepath)
                 Exit Sub
@@ -1553,10 +1553,10 @@ Public Class SSCreator
             Dim XRefblockRec As BlockTableRecord = trans.GetObject(newXref, OpenMode.ForRead)
             ' The relative path is computed from the host drawing's Filename, so the host must
             ' have been read from a file.
-            If xrefItem.relativepath Then ConvertPathToRelative(XRefblockRec, dataXREF)
+            If xrefItem.relativepath Then ConvertPathToRelative(XRefblockRec, hostDb)
             Dim br As New BlockReference(New Point3d(xrefItem.x, xrefItem.y, 0), XRefblockRec.Id)
             If xrefItem.layer <> StringTable.GetString14() Then
-                Dim lTable As LayerTable = trans.GetObject(dataXREF.LayerTableId, OpenMode.ForRead)
+                Dim lTable As LayerTable = trans.GetObject(hostDb.LayerTableId, OpenMode.ForRead)
                 Dim ltr As LayerTableRecord
                 Dim lid As ObjectId
                 ' A layer that is missing is created in the host drawing before the reference is
@@ -1580,50 +1580,50 @@ Public Class SSCreator
             trans.AddNewlyCreatedDBObject(br, True)
         End Sub
 
-        Private Sub ConvertPathToRelative(ByVal xrefblock As BlockTableRecord, ByVal dataXREF As Database)
+        Private Sub ConvertPathToRelative(ByVal xrefblock As BlockTableRecord, ByVal hostDb As Database)
             ' The xref block must be open for write before PathName is set.
             If Not xrefblock.IsWriteEnabled Then
                 xrefblock.UpgradeOpen()
             End If
             Dim originalPath As String = xrefblock.PathName
-            Dim hostPath As String = dataXREF.Filename
+            Dim hostPath As String = hostDb.Filename
             Dim fixedPath As String = FilePathTool.FixPath2Relative(originalPath, hostPath, FilePathTool.RelativePathFormat.Dot)
             xrefblock.PathName = fixedPath
         End Sub
 
-        Private Sub addSubsetProperty(ByVal subsetdwg As IAcSmSubset, ByVal SSFCalloutBlockPath As String, ByVal SSFCalloutBlockRef As String, ByRef subsectlayoutncat As List(Of String))
-            If SSFCalloutBlockPath <> StringTable.GetString14() Then
+        Private Sub setDefaultTemplate(ByVal subsetdwg As IAcSmSubset, ByVal templatePath As String, ByVal templateLayout As String, ByRef checkedTemplates As List(Of String))
+            If templatePath <> StringTable.GetString14() Then
                 ' This resolves a relative path against the workbook folder. The parameter is
                 ' ByVal, so the caller's value is unchanged.
-                Me.checkValidPath(SSFCalloutBlockPath, False)
+                Me.checkValidPath(templatePath, False)
                 If subsetdwg Is Nothing Then subsetdwg = sset.GetSheetSet
-                Dim processSubsetCreation As Boolean = False
+                Dim setTemplate As Boolean = False
                 ' The list caches layout checks per file and layout pair. Entries without the
                 ' GetString288 prefix are known good, and prefixed entries are known bad, so
                 ' ListLayoutsInDWG runs once per pair. A Nothing list skips the check entirely.
-                If subsectlayoutncat Is Nothing Then
-                    processSubsetCreation = True
-                ElseIf Not subsectlayoutncat Is Nothing AndAlso subsectlayoutncat.Contains(StringTable.GetString288() & SSFCalloutBlockPath.ToUpper & StringTable.GetString158() & SSFCalloutBlockRef.ToUpper) Then
-                    processSubsetCreation = False
-                ElseIf Not subsectlayoutncat Is Nothing AndAlso subsectlayoutncat.Contains(SSFCalloutBlockPath.ToUpper & StringTable.GetString158() & SSFCalloutBlockRef.ToUpper) Then
-                    processSubsetCreation = True
+                If checkedTemplates Is Nothing Then
+                    setTemplate = True
+                ElseIf Not checkedTemplates Is Nothing AndAlso checkedTemplates.Contains(StringTable.GetString288() & templatePath.ToUpper & StringTable.GetString158() & templateLayout.ToUpper) Then
+                    setTemplate = False
+                ElseIf Not checkedTemplates Is Nothing AndAlso checkedTemplates.Contains(templatePath.ToUpper & StringTable.GetString158() & templateLayout.ToUpper) Then
+                    setTemplate = True
                 Else
-                    If File.Exists(SSFCalloutBlockPath) Then
+                    If File.Exists(templatePath) Then
                         ' The layout name is upper-cased because ListLayoutsInDWG returns
                         ' upper-case names.
-                        If ListLayoutsInDWG(SSFCalloutBlockPath).Contains(SSFCalloutBlockRef.ToUpper) Then
-                            processSubsetCreation = True
-                            subsectlayoutncat.Add(SSFCalloutBlockPath.ToUpper & StringTable.GetString158() & SSFCalloutBlockRef.ToUpper)
+                        If ListLayoutsInDWG(templatePath).Contains(templateLayout.ToUpper) Then
+                            setTemplate = True
+                            checkedTemplates.Add(templatePath.ToUpper & StringTable.GetString158() & templateLayout.ToUpper)
                         Else ' exists but the layoutname is not in the dwg
-                            subsectlayoutncat.Add(StringTable.GetString288() & SSFCalloutBlockPath.ToUpper & StringTable.GetString158() & SSFCalloutBlockRef.ToUpper)
-                            MessageBoxShow(StringTable.GetString312() & SSFCalloutBlockRef & StringTable.GetString313() & SSFCalloutBlockPath & StringTable.GetString152())
+                            checkedTemplates.Add(StringTable.GetString288() & templatePath.ToUpper & StringTable.GetString158() & templateLayout.ToUpper)
+                            MessageBoxShow(StringTable.GetString312() & templateLayout & StringTable.GetString313() & templatePath & StringTable.GetString152())
                         End If
                     Else ' the dwg does not exist
-                        subsectlayoutncat.Add(StringTable.GetString288() & SSFCalloutBlockPath.ToUpper & StringTable.GetString158() & SSFCalloutBlockRef.ToUpper)
-                        MessageBoxShow(StringTable.GetString314() & SSFCalloutBlockPath)
+                        checkedTemplates.Add(StringTable.GetString288() & templatePath.ToUpper & StringTable.GetString158() & templateLayout.ToUpper)
+                        MessageBoxShow(StringTable.GetString314() & templatePath)
                     End If
                 End If
-                If processSubsetCreation Then
+                If setTemplate Then
                     ' The default template layout is changed only between LockDatabase and
                     ' UnlockDatabase on the sheet set.
                     sset.LockDatabase()
@@ -1631,8 +1631,8 @@ Public Class SSCreator
                     ' table.
                     Dim lr As AcSmAcDbLayoutReference = Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid(StringTable.GetString108())))
                     lr.InitNew(subsetdwg)
-                    lr.SetName(SSFCalloutBlockRef)
-                    lr.SetFileName(SSFCalloutBlockPath)
+                    lr.SetName(templateLayout)
+                    lr.SetFileName(templatePath)
                     subsetdwg.SetDefDwtLayout(lr)
                     sset.UnlockDatabase()
                 End If
@@ -1644,23 +1644,23 @@ Public Class SSCreator
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Private Function LastProperties(ByVal paramvar As String) As Object
+        Private Function ValueOrDefault(ByVal cell As String) As Object
             ' This returns UseStyle when the trimmed parameter equals GetString14.
-            If paramvar.Trim = StringTable.GetString14() Then
+            If cell.Trim = StringTable.GetString14() Then
                 Return UseStyle
             Else
-                Return paramvar
+                Return cell
             End If
         End Function
 
         Private Sub updateProgress(ByVal value As Integer, ByVal msg As String, Optional ByVal CloseForm As Boolean = False)
             Dim ed As Editor
-            For Each Controlx As WinForms.Control In currentConsoleProgress.DisplayForm.Controls
+            For Each ctrl As WinForms.Control In currentConsoleProgress.DisplayForm.Controls
                 ' These two controls are hidden on every update.
-                If Controlx.Name = StringTable.GetString315() Then
-                    Controlx.Visible = False
-                ElseIf Controlx.Name = StringTable.GetString316() Then
-                    Controlx.Visible = False
+                If ctrl.Name = StringTable.GetString315() Then
+                    ctrl.Visible = False
+                ElseIf ctrl.Name = StringTable.GetString316() Then
+                    ctrl.Visible = False
                 End If
             Next
             Me.currentConsoleProgress.Running(msg, value)
@@ -1702,31 +1702,31 @@ Public Class SSCreator
         ''' stops silently at the first failure.
         ''' </summary>
         Private Sub MkDirFromBase(ByVal fullname As String)
-            Dim invDir As String = fullname
-            Dim reMAdd As New List(Of String)
+            Dim folder As String = fullname
+            Dim missingNames As New List(Of String)
             Do 'go till exit
-                If invDir = StringTable.GetString14() Then Exit Sub
-                If Directory.Exists(invDir) Then Exit Do
-                reMAdd.Add(Path.GetFileName(invDir))
-                invDir = Path.GetDirectoryName(invDir)
+                If folder = StringTable.GetString14() Then Exit Sub
+                If Directory.Exists(folder) Then Exit Do
+                missingNames.Add(Path.GetFileName(folder))
+                folder = Path.GetDirectoryName(folder)
             Loop
-            reMAdd.Reverse()
-            For Each n1 As String In reMAdd
-                invDir = Path.Combine(invDir, n1)
+            missingNames.Reverse()
+            For Each name As String In missingNames
+                folder = Path.Combine(folder, name)
                 Try
-                    Directory.CreateDirectory(invDir)
+                    Directory.CreateDirectory(folder)
                 Catch ae As System.Exception
                     Exit Sub
                 End Try
             Next
         End Sub
 
-        Public Function PromptSelectLayout(ByVal listofValues As List(Of String), ByVal message As String) As Integer
+        Public Function PromptSelectLayout(ByVal layoutNames As List(Of String), ByVal message As String) As Integer
             message = message & StringTable.GetString18()
-            Dim i2 As Integer = 0
-            For Each lstof As String In listofValues
-                i2 = i2 + 1
-                message = message & StringTable.GetString18() & i2.ToString & StringTable.GetString321() & lstof & StringTable.GetString18()
+            Dim number As Integer = 0
+            For Each layoutName As String In layoutNames
+                number = number + 1
+                message = message & StringTable.GetString18() & number.ToString & StringTable.GetString321() & layoutName & StringTable.GetString18()
             Next
             ' The list is shown numbered from 1, and the typed number is converted to a zero-based
             ' index. Typing 2 selects index 1. Cancel or non-numeric text gives Val 0, which
