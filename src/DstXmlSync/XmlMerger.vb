@@ -20,7 +20,6 @@ Friend Class XmlMerger
 
 
     Public Shared Function ConvertDstFiles(ByVal sourceFile As String, ByVal otherFiles() As String, Optional ByRef messages As String = "") As Boolean
-        Dim otherFile As String = Strings.StringTable.GetString14()
         Dim otherXml As String
         Dim status As String = Strings.StringTable.GetString14()
         ' Drops the last three characters of the path and appends GetString25. For example,
@@ -35,7 +34,7 @@ Friend Class XmlMerger
         sourceDoc.Load(sourceXml)
 
         Dim otherXmlExisted As Boolean
-        For Each otherFile In otherFiles
+        For Each otherFile As String In otherFiles
             otherXml = otherFile.Substring(0, otherFile.Length - 3) + Strings.StringTable.GetString25()
             otherXmlExisted = FileIO.FileSystem.FileExists(otherXml)
             If Not SheetSetVBDotNet.DSTvsXML.ConvertDST(otherFile, messages, False) Then Return False
@@ -240,7 +239,7 @@ Friend Class XmlMerger
     ''' A child qualifies by its own name, or by a leaf entry built from parent name, GetString77
     ''' and child name. Other children are never merged or inserted.
     ''' </summary>
-    Public Shared Function SelectMergeableChildren(ByVal node As XmlNode)
+    Public Shared Function SelectMergeableChildren(ByVal node As XmlNode) As List(Of XmlNode)
 
         Try
             Dim children As New List(Of XmlNode)
@@ -284,11 +283,8 @@ Friend Class XmlMerger
     Private Shared Sub MergeNodes(ByVal targetNode As XmlNode, ByVal otherNode As XmlNode)
 
 
-        Dim targetChildren As New List(Of XmlNode)
-        Dim otherChildren As New List(Of XmlNode)
-
-        targetChildren = SelectMergeableChildren(targetNode)
-        otherChildren = SelectMergeableChildren(otherNode)
+        Dim targetChildren As List(Of XmlNode) = SelectMergeableChildren(targetNode)
+        Dim otherChildren As List(Of XmlNode) = SelectMergeableChildren(otherNode)
 
 
         For Each otherChild As XmlNode In otherChildren

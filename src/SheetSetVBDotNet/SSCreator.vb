@@ -99,14 +99,12 @@ Public Class SSCreator
         Dim lCol As Long = wSh.Dimension.Columns                'Get the worksheet's columns.
         ReDim out(lRow - 1, lCol - 1)
 
-        Dim value As String
         For r As Integer = 1 To lRow
             Dim sheetRow As ExcelRow = wSh.Row(r)
             For c As Integer = 1 To lCol
-                Dim cellValue As Object = wSh.Cells(r, c).Text
-                If cellValue Is Nothing Then cellValue = StringTable.GetString14()
-                If sheetRow.Hidden Then cellValue = StringTable.GetString14()
-                value = cellValue.ToString()
+                Dim value As String = wSh.Cells(r, c).Text
+                If value Is Nothing Then value = StringTable.GetString14()
+                If sheetRow.Hidden Then value = StringTable.GetString14()
                 If Not NoTrim Then value = value.Trim
                 out(r - 1, c - 1) = value
             Next
@@ -414,7 +412,7 @@ Public Class SSCreator
         Private custprops As String(,) = Nothing
         Private sheetcustprops As String(,) = Nothing
         Private XlsContent(,) As String = Nothing
-        Private pageSetupOverrides As Object = StringTable.GetString14()
+        Private pageSetupOverrides As String = StringTable.GetString14()
         Private FieldNumber As String = StringTable.GetString14()
         Private FieldNumberLabel As String = StringTable.GetString14()
         Private custompropfolder As String() = {}
@@ -705,7 +703,7 @@ Public Class SSCreator
                     If File.Exists(filesetpath) Then Throw New Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.FileAccessErr, StringTable.GetString203())
                 End If
 
-                Me.sset.CreateSheetSet(Me.subPrjname, Me.sheetSetFolder, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.pageSetupOverrides))
+                Me.sset.CreateSheetSet(Me.subPrjname, Me.sheetSetFolder, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, Me.pageSetupOverrides)
 
                 ' If creation failed, the set is written to the first unused number starting at 1.
                 ' That file is copied over filesetpath near the end and then deleted.
@@ -715,7 +713,7 @@ Public Class SSCreator
                         number += 1
                         SheetSetFilename = Me.sheetSetFolder & StringTable.GetString77() & Me.subPrjname & number.ToString & StringTable.GetString105()
                     Loop While File.Exists(SheetSetFilename)
-                    Me.sset.CreateSheetSet(Me.subPrjname, SheetSetFilename, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, CStr(Me.pageSetupOverrides))
+                    Me.sset.CreateSheetSet(Me.subPrjname, SheetSetFilename, Me.sheetSetName, Me.SSFDescription, Me.Prjtitle, Me.Phase, Me.Author, Me.templateDWT, Path.GetFileName(Me.filename), Path.GetDirectoryName(Me.filename), Me.defaultLayoutName, Me.labelblockrelpath, Me.pageSetupOverrides)
                     If Me.sset.GetSheetSet Is Nothing Then
                         If SSCreator.prevDialogSuppressedInCode Then
                             ed.WriteMessage(StringTable.GetString204())
@@ -873,7 +871,7 @@ Public Class SSCreator
         ''' This returns False when the name contains any fixed keyword. In path mode GetString77 is
         ''' allowed, so subset names may contain it.
         ''' </summary>
-        Private Function hasNoFixedKeyword(ByVal name As String, Optional PathMode As Boolean = False) As Object
+        Private Function hasNoFixedKeyword(ByVal name As String, Optional PathMode As Boolean = False) As Boolean
             Dim isAllowed As Boolean
             For Each keyword As String In Me.fixedKeywords
                 isAllowed = False
@@ -1194,7 +1192,7 @@ Public Class SSCreator
                         Case StringTable.GetString279()
                             ' ValueOrDefault uses the untrimmed cell and substitutes UseStyle when
                             ' the trimmed text equals GetString14.
-                            sheetDescription = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                            sheetDescription = ValueOrDefault(XlsContent(rowIndex, colIndex))
                         Case StringTable.GetString226()
                             subsetName = str
                         Case StringTable.GetString227()
@@ -1208,19 +1206,19 @@ Public Class SSCreator
                                 End If
                             End If
                         Case StringTable.GetString280()
-                            revisionNumber = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                            revisionNumber = ValueOrDefault(XlsContent(rowIndex, colIndex))
                         Case StringTable.GetString281()
-                            revisionDate = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                            revisionDate = ValueOrDefault(XlsContent(rowIndex, colIndex))
                         Case StringTable.GetString282()
-                            issuePurpose = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                            issuePurpose = ValueOrDefault(XlsContent(rowIndex, colIndex))
                         Case StringTable.GetString283()
-                            category = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                            category = ValueOrDefault(XlsContent(rowIndex, colIndex))
                         Case Else
                             If colname.Contains(StringTable.GetString285()) Then
                                 xrefTags = str
                             Else 'means we have custom properties
                                 rowcustprops(propIndex, 0) = XlsContent(0, colIndex).Trim
-                                rowcustprops(propIndex, 1) = CStr(ValueOrDefault(XlsContent(rowIndex, colIndex)))
+                                rowcustprops(propIndex, 1) = ValueOrDefault(XlsContent(rowIndex, colIndex))
                                 propIndex += 1
                             End If
                     End Select
@@ -1644,7 +1642,7 @@ Public Class SSCreator
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Private Function ValueOrDefault(ByVal cell As String) As Object
+        Private Function ValueOrDefault(ByVal cell As String) As String
             ' This returns UseStyle when the trimmed parameter equals GetString14.
             If cell.Trim = StringTable.GetString14() Then
                 Return UseStyle
