@@ -37,7 +37,7 @@ Public Class frmMessages
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
     End Sub
 
-    Private Sub cmdOK_Click(sender As System.Object, e As System.EventArgs) Handles CmdNo.Click,
+    Private Sub cmdChoice_Click(sender As System.Object, e As System.EventArgs) Handles CmdNo.Click,
             CmdNoToAll.Click, CmdYes.Click, CmdYesToAll.Click, CmdOk.Click
 
         If sender Is CmdYesToAll Then
